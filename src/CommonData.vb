@@ -1,4 +1,13 @@
 Module CommonData
+    ''' <summary>
+    ''' Exit codes that Main hands to Environment.Exit.
+    ''' </summary>
+    Friend Enum QUARENOExitStatus
+        ExitOk = 0
+        ExitInitializationError
+        ExitMissingInformation
+    End Enum
+
     Friend MyProgramName As String = "QUARENO-Util"
     Friend MyProgramVersion As String = ""
     Friend ConfigSection As String = "Dyn/Default"

@@ -223,7 +223,7 @@ Public MustInherit Class Dyn
     ''' The primary configuration file for this application.
     ''' </summary>
     ''' <remarks></remarks>
-    Private MyConfig As QUARENO.Config = Nothing
+    Private MyConfig As Global.QUARENO.Config = Nothing
 
     Private MyPropertyCollection As PropertyCollection
 
@@ -322,7 +322,7 @@ Public MustInherit Class Dyn
     Public Sub New()
 
         '* Get Config
-        MyConfig = QUARENO.Config.GetInstance(CommonData.PrimaryConfigFile, True)
+        MyConfig = Global.QUARENO.Config.GetInstance(CommonData.PrimaryConfigFile, True)
 
         ' When a key is missing from config, the field initializer value is kept. That is 2000 lb
         ' for inertia and 8.573 in for roll diameter.
@@ -511,7 +511,7 @@ Public MustInherit Class Dyn
     End Property
 
 
-    Public Overridable ReadOnly Property Power(ByVal Units As QUARENO.Elledor.Data.UnitConversion.Power.PowerUnits) As Double
+    Public Overridable ReadOnly Property Power(ByVal Units As Global.QUARENO.Elledor.Data.UnitConversion.Power.PowerUnits) As Double
 
         Get
             Dim dConvertedPower As Double
@@ -519,7 +519,7 @@ Public MustInherit Class Dyn
             '* power based on the current value for speed and torque.
             dConvertedPower = Elledor.Data.UnitConversion.Power.Convert(ComputeHorsePowerFromTorqueLbFt(Speed(Elledor.Data.UnitConversion.Speed.SpeedUnits.SpeedUnitsMph),
                                             Torque(Elledor.Data.UnitConversion.Torque.TorqueUnits.TorqueUnitsFootPounds)),
-                                            QUARENO.Elledor.Data.UnitConversion.Power.PowerUnits.PowerUnitsHorsePower,
+                                            Global.QUARENO.Elledor.Data.UnitConversion.Power.PowerUnits.PowerUnitsHorsePower,
                                             Units)
 
             Return (dConvertedPower)

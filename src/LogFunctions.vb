@@ -1,5 +1,18 @@
 Module LogFunctions
 
+    ''' <summary>
+    ''' Log levels in syslog order; a line is written when its level is at or under MyLogLevel.
+    ''' </summary>
+    Friend Enum LogLevels
+        Alert = 1
+        Critical = 2
+        [Error] = 3
+        Warning = 4
+        Notice = 5
+        Information = 6
+        Debugging = 7
+    End Enum
+
     Private Const LOGLEVEL_CONFIG_SECTION As String = "Configuration"
     Private Const LOGLEVEL_CONFIG_KEY As String = "LogLevelRENTADEX-Util"
     Private Const LOGLEVEL_DEFAULT As Integer = 2

@@ -476,9 +476,9 @@ Public Class QUARENO_Util_Form
             iDynLiftState = CommonData.MyDyn.Lift(Dyn.Axle.All)
             dtDynDataUpdate = Date.Now
 
-            dDynSpeed = CommonData.MyDyn.Speed(QUARENO.Elledor.Data.UnitConversion.Speed.SpeedUnits.SpeedUnitsMph)
-            dDynTorque = CommonData.MyDyn.Torque(QUARENO.Elledor.Data.UnitConversion.Torque.TorqueUnits.TorqueUnitsFootPounds)
-            dDynWeight = CommonData.MyDyn.DAXWeight(QUARENO.Elledor.Data.UnitConversion.Weight.WeightUnits.WeightUnitsPounds)
+            dDynSpeed = CommonData.MyDyn.Speed(Global.QUARENO.Elledor.Data.UnitConversion.Speed.SpeedUnits.SpeedUnitsMph)
+            dDynTorque = CommonData.MyDyn.Torque(Global.QUARENO.Elledor.Data.UnitConversion.Torque.TorqueUnits.TorqueUnitsFootPounds)
+            dDynWeight = CommonData.MyDyn.DAXWeight(Global.QUARENO.Elledor.Data.UnitConversion.Weight.WeightUnits.WeightUnitsPounds)
         End If
 
         ' Compared against the previous Last values before they are overwritten below; moving the

@@ -23,7 +23,7 @@ Partial Public Class QuareNo
 
     ''' <summary>
     ''' Queues the start-up sequence after communications are (re)established. HealthCheckComplete
-    ''' is cleared first, so IsReady and CurrentMotorStatus stay false until the RETURN_CAL_STATUS
+    ''' is cleared first, so IsReady and CurrentMotorStatus stay false until the HEALTH_CHECK
     ''' reply runs ProcessHealthCheck.
     ''' </summary>
     Private Sub LoadInitialCommands()
@@ -626,9 +626,9 @@ Partial Public Class QuareNo
             LogFunctions.WriteLog(LogFunctions.LogLevels.Critical, "SetLift", State.ToString())
             'Check to see if we have to actually motor the lift to move
             If State = LiftState.Down Then
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.PAU_DOWN), Nothing)
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.LOWER_LIFT), Nothing)
             Else
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.PAU_UP), Nothing)
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.RAISE_LIFT), Nothing)
             End If
         End If
 
@@ -841,9 +841,9 @@ Partial Public Class QuareNo
     Public Overrides Sub SetMotor(ByVal State As MotorState)
         LogFunctions.WriteLog(LogFunctions.LogLevels.Critical, "SetMotor", State.ToString)
         If State = MotorState.Off Then
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.WARMUP_MOTOR, New Byte() {&H0}), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_MOTOR_ON_OFF, New Byte() {&H0}), Nothing)
         Else
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.WARMUP_MOTOR, New Byte() {&H1}), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_MOTOR_ON_OFF, New Byte() {&H1}), Nothing)
         End If
 
     End Sub
@@ -854,11 +854,11 @@ Partial Public Class QuareNo
         LogFunctions.WriteLog(LogFunctions.LogLevels.Critical, "SetMotorDirection", State.ToString)
         Select Case State
             Case MotorDirection.Forward
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.WARMUP_DIRECTION, New Byte() {&H1}), Nothing)
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_MOTOR_DIRECTION, New Byte() {&H1}), Nothing)
             Case MotorDirection.Reverse
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.WARMUP_DIRECTION, New Byte() {&H0}), Nothing)
-            ' Off queues nothing.
-            Case MotorDirection.Off
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_MOTOR_DIRECTION, New Byte() {&H0}), Nothing)
+            ' Unknown queues nothing.
+            Case MotorDirection.Unknown
         End Select
 
     End Sub
@@ -871,12 +871,12 @@ Partial Public Class QuareNo
         ' 3276.7 do not fit a Short, and CShort throws OverflowException.
         If Torque <= 0.1 Then
             Dim TorqueBytes As Byte() = BitConverter.GetBytes(CShort(0))
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.STOP_TORQUE, TorqueBytes), Nothing)
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.COMMAND_PAU_RELEASE), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.SEND_TORQUE_VALUE, TorqueBytes), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DISABLE_ABSORBER), Nothing)
         Else
             Dim TorqueBytes As Byte() = BitConverter.GetBytes(CShort(Torque * 10))
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.STOP_TORQUE, TorqueBytes), Nothing)
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.COMMAND_PAU_TORQUE), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.SEND_TORQUE_VALUE, TorqueBytes), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.ENABLE_ABSORBER), Nothing)
         End If
 
     End Sub
@@ -944,7 +944,7 @@ Partial Public Class QuareNo
 
     Public Overrides Sub SetAugmentedBraking(ByVal Enabled As Boolean)
         MyBase.SetAugmentedBraking(Enabled)
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.ENABLE_AUGMENTED_BRAKING, New Byte() {IIf(Enabled, 1, 0)}), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.AUG_BRAKING, New Byte() {IIf(Enabled, 1, 0)}), Nothing)
     End Sub
 
     Public Overrides Function StartTest(ByVal TestType As DynTestType, ByVal Inertia As Integer, ByVal TrackLoadHp50 As Double, ByVal TireLossHp50 As Double, Optional ByVal DriveAxleWeight As Integer = Nothing, Optional ByVal ASM5015HP As Double = Nothing, Optional ByVal ASM5015GTRLHP As Double = Nothing, Optional ByVal ASM2525HP As Double = Nothing, Optional ByVal ASM2525GTRLHP As Double = Nothing) As Boolean
@@ -1042,7 +1042,7 @@ Partial Public Class QuareNo
         End If
 
         LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "StartTestInt", "+++ (" & sControl & ") +++")
-        LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "StartTestInt", "Type:" & TestType.ToString & "  Inertia:" & Inertia.ToString & "  TRLHP50:" & TrackLoadHp50.ToString("##0.000") & " GTRLHP50:" & TireLossHp50.ToString("##0.000") & "  AxelWeight:" & DriveAxleWeight.ToString & "  15:" & ASM5015HP.ToString("00.0") & "," & ASM5015GTRLHP.ToString("00.0") & " 25:" & ASM2525HP.ToString("00.0") & "," & ASM2525GTRLHP.ToString("00.0") & "  Roll:" & Me(UnitConversion.Length.LengthUnits.LengthUnitsInches).ToString("0.00") & " RDir:'" & MyRollDirection.ToString.Substring(0, 1))
+        LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "StartTestInt", "Type:" & TestType.ToString & "  Inertia:" & Inertia.ToString & "  TRLHP50:" & TrackLoadHp50.ToString("##0.000") & " GTRLHP50:" & TireLossHp50.ToString("##0.000") & "  AxelWeight:" & DriveAxleWeight.ToString & "  15:" & ASM5015HP.ToString("00.0") & "," & ASM5015GTRLHP.ToString("00.0") & " 25:" & ASM2525HP.ToString("00.0") & "," & ASM2525GTRLHP.ToString("00.0") & "  Roll:" & Me.RollDiameter(UnitConversion.Length.LengthUnits.LengthUnitsInches).ToString("0.00") & " RDir:'" & MyRollDirection.ToString.Substring(0, 1))
         'TRL Hp Variable Coefficents
         TRLParaCoeffA = TrackLoadHp50 * 0.35 / 50
         TRLParaCoeffB = TrackLoadHp50 * 0.1 / 50 ^ 2
@@ -1227,8 +1227,8 @@ Partial Public Class QuareNo
 
         ' Both speed tables are queued ahead of the acceleration tables and START_AUTO_LOAD, so
         ' the device holds every table before the test starts.
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.LOAD_ULS_TABLE, LocalSpeedTable), Nothing)
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.LOAD_PWR_TORQUE_TABLE, LocalSpeedTableDyn), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_SPEED, LocalSpeedTable), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_HOT_SPEED, LocalSpeedTableDyn), Nothing)
 
         ' Only inertia above the dyno's own base inertia is simulated. The difference in pounds
         ' becomes kilograms, and a vehicle lighter than the base inertia gets zero.
@@ -1238,7 +1238,7 @@ Partial Public Class QuareNo
         LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "AccelInfo", String.Format("DynInertia:{0},   MassKg:{1:0.0}", Me.Inertia(UnitConversion.Weight.WeightUnits.WeightUnitsPounds), AccelMass))
 
         LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "AccelTable", "Idx, Accel, AccelSI, ForceN, Torque,  ToDyn")
-        Roll = Me(UnitConversion.Length.LengthUnits.LengthUnitsInches)
+        Roll = Me.RollDiameter(UnitConversion.Length.LengthUnits.LengthUnitsInches)
         SpeedTableMemoryStream = New System.IO.MemoryStream
         For AccelIdx As Integer = 0 To 200
 
@@ -1295,7 +1295,7 @@ Partial Public Class QuareNo
             Next
         End If
 
-        ' The 402-byte table goes out in two STORE_CAL_TABLE packets, each led by its block
+        ' The 402-byte table goes out in two DOWNLOAD_ACCEL packets, each led by its block
         ' number. Block 0 carries bytes 0-249 and block 1 carries bytes 250-401.
         Dim AccelCommand(250) As Byte
         If Not Idx = 0 Then
@@ -1303,10 +1303,10 @@ Partial Public Class QuareNo
 
             'Set the ACCEL command data in two blocks and dump to kernal RAM
             AccelCommand(0) = 0 : Array.Copy(LocalAccelTable, 0, AccelCommand, 1, 250)
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.STORE_CAL_TABLE, AccelCommand), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_ACCEL, AccelCommand), Nothing)
             AccelCommand = New Byte(152) {}
             AccelCommand(0) = 1 : Array.Copy(LocalAccelTable, 250, AccelCommand, 1, 152)
-            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.STORE_CAL_TABLE, AccelCommand), Nothing)
+            QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_ACCEL, AccelCommand), Nothing)
 
             LastAccelTable = LocalAccelTable
         Else
@@ -1338,10 +1338,10 @@ Partial Public Class QuareNo
                 'Set the ACCEL command data in two blocks and dump to kernal RAM
                 AccelCommand = New Byte(250) {}
                 AccelCommand(0) = 0 : Array.Copy(LocalAccelHotTable, 0, AccelCommand, 1, 250)
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.LOAD_BACKGROUND_ULS_TABLE, AccelCommand), Nothing)
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_HOT_ACCEL, AccelCommand), Nothing)
                 AccelCommand = New Byte(152) {}
                 AccelCommand(0) = 1 : Array.Copy(LocalAccelHotTable, 250, AccelCommand, 1, 152)
-                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.LOAD_BACKGROUND_ULS_TABLE, AccelCommand), Nothing)
+                QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_HOT_ACCEL, AccelCommand), Nothing)
 
                 LastAccelHotTable = LocalAccelHotTable
             Else
@@ -1395,14 +1395,14 @@ Partial Public Class QuareNo
     Private Function ComputeAccelTorque(ByVal Accel As Double, ByVal MassKg As Double) As Double
         Dim SpeedInFeetPerSecond As Double = UnitConversion.Speed.Convert(Accel, UnitConversion.Speed.SpeedUnits.SpeedUnitsMph, UnitConversion.Speed.SpeedUnits.SpeedUnitsKph) * 1000 / 3600
         Dim Force As Double = SpeedInFeetPerSecond * MassKg
-        Return Force * 0.2248089 * 6 / Me(UnitConversion.Length.LengthUnits.LengthUnitsInches)
+        Return Force * 0.2248089 * 6 / Me.RollDiameter(UnitConversion.Length.LengthUnits.LengthUnitsInches)
     End Function
 
 
     'Stop any rolling test that is running.
     Public Overrides Sub StopTest()
         LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "StopTest", "Command queued ...")
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.COMMAND_STOP_TEST), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.STOP_AUTO_LOAD), Nothing)
         ' Clearing the flag keeps a pending deferred ASM start from being sent after the test is
         ' stopped.
         ASMLoadUpdateRequired = False
@@ -1414,7 +1414,7 @@ Partial Public Class QuareNo
         LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "EmergencyStop", "Command queued ...")
         ' Queued like any other command, so it is sent only after the commands already waiting in
         ' the queue.
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.EMERGENCY_STOP), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_ESTOP), Nothing)
     End Sub
 
 
@@ -1447,7 +1447,7 @@ Partial Public Class QuareNo
 #End Region
 
     Private Sub QueueReset()
-        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.RESET), Nothing)
+        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.CLY_RESET), Nothing)
     End Sub
 
     ''' <summary>
@@ -1491,12 +1491,12 @@ Partial Public Class QuareNo
     End Sub
 
     Private Sub GetCalValues(ByVal Channel As Byte)
-        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_DIFFERENTIAL_PARAMETER, New Byte() {Channel}), AddressOf ProcessGetCalValues)
+        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_CAL_VALUES, New Byte() {Channel}), AddressOf ProcessGetCalValues)
     End Sub
 
 
     Private Sub UseDefaultCals()
-        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.RESET_CAL), Nothing)
+        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.USE_DEFAULT_CALS), Nothing)
     End Sub
 
     Private Sub CalFullScales()
@@ -1510,7 +1510,7 @@ Partial Public Class QuareNo
         Dim ParamBytes(2) As Byte
         ParamBytes(0) = Channel
         BitConverter.GetBytes(FullScale).CopyTo(ParamBytes, 1)
-        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.SET_CAL_VAL, ParamBytes), Nothing)
+        QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.SET_CHANNEL_UNITS, ParamBytes), Nothing)
 
     End Sub
 
@@ -1521,17 +1521,17 @@ Partial Public Class QuareNo
             CalZeroRentadex(SignalChannel.TORQUE_REVERSE)
         Else
             Select Case signal
-                Case DynSignal.Torque
+                Case DynSignal.ForwardTorque
                     CalZeroRentadex(SignalChannel.TORQUE)
                 Case DynSignal.ReverseTorque
                     CalZeroRentadex(SignalChannel.TORQUE_REVERSE)
                 Case DynSignal.Speed
                     CalZeroRentadex(SignalChannel.VELOCITY)
-                Case DynSignal.Accelerometer
+                Case DynSignal.Acceleration
                     CalZeroRentadex(SignalChannel.ACCELERATION)
-                Case DynSignal.Weight
+                Case DynSignal.AxleWeight
                     CalZeroRentadex(SignalChannel.WEIGHT)
-                Case DynSignal.SecondaryWeight
+                Case DynSignal.DeviceSpecific1
                     CalZeroRentadex(SignalChannel.WGT_R_CHAN)
             End Select
         End If
@@ -1539,12 +1539,12 @@ Partial Public Class QuareNo
 
     Private Sub CalZeroRentadex(ByVal Channel As SignalChannel)
         ' Raw readings are queued before and after the zero, so the log holds the values on both
-        ' sides of the calibration. Zeroing the weight channel also queues RESET_SCALE.
+        ' sides of the calibration. Zeroing the weight channel also queues RESET_PEAK_WEIGHT.
         QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_RAW_READINGS), AddressOf ProcessGetRawReadings)
         LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "CalZeroRentadex", "Chnl:" & Channel.ToString.PadRight(14, "."c).Substring(0, 14))
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CAL_ZERO, New Byte() {Channel}), Nothing)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CALIBRATE_ZERO, New Byte() {Channel}), Nothing)
         If Channel = SignalChannel.WEIGHT Then
-            QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.RESET_SCALE), Nothing)
+            QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.RESET_PEAK_WEIGHT), Nothing)
         End If
         QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_RAW_READINGS), AddressOf ProcessGetRawReadings)
     End Sub
@@ -1553,29 +1553,29 @@ Partial Public Class QuareNo
     Public Overrides Sub CalSpan(ByVal Signal As DynSignal, ByVal Value As Double)
         MyBase.CalSpan(Signal, Value)
         Select Case Signal
-            Case DynSignal.Torque
+            Case DynSignal.ForwardTorque
                 CalSpanRentadex(SignalChannel.TORQUE, Value)
             Case DynSignal.ReverseTorque
                 CalSpanRentadex(SignalChannel.TORQUE_REVERSE, Value)
             Case DynSignal.Speed
                 CalSpanRentadex(SignalChannel.VELOCITY, Value)
-            Case DynSignal.Accelerometer
+            Case DynSignal.Acceleration
                 CalSpanRentadex(SignalChannel.ACCELERATION, Value)
-            Case DynSignal.Weight
+            Case DynSignal.AxleWeight
                 CalSpanRentadex(SignalChannel.WEIGHT, Value)
-            Case DynSignal.SecondaryWeight
+            Case DynSignal.DeviceSpecific1
                 CalSpanRentadex(SignalChannel.WGT_R_CHAN, Value)
-            Case DynSignal.Channel3Spanned
+            Case DynSignal.ForwardTorqueUnits
                 CalSpanUnitsRentadex(SignalChannel.TORQUE, Value)
-            Case DynSignal.Channel4Spanned
+            Case DynSignal.ReverseTorqueUnits
                 CalSpanUnitsRentadex(SignalChannel.TORQUE_REVERSE, Value)
-            Case DynSignal.Channel7Spanned
+            Case DynSignal.SpeedUnits
                 CalSpanUnitsRentadex(SignalChannel.VELOCITY, Value)
-            Case DynSignal.Channel8Spanned
+            Case DynSignal.AccelerationUnits
                 CalSpanUnitsRentadex(SignalChannel.ACCELERATION, Value)
-            Case DynSignal.Channel9Spanned
+            Case DynSignal.AxleWeightUnits
                 CalSpanUnitsRentadex(SignalChannel.WEIGHT, Value)
-            Case DynSignal.Channel10Spanned
+            Case DynSignal.DeviceSpecific1Units
                 CalSpanUnitsRentadex(SignalChannel.WGT_R_CHAN, Value)
         End Select
     End Sub
@@ -1593,7 +1593,7 @@ Partial Public Class QuareNo
         QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_RAW_READINGS), AddressOf ProcessGetRawReadings)
         LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "CalSpanRentadex", "Chnl:" & Channel.ToString.PadRight(14, "."c).Substring(0, 14) & " SpnVal:" & SpanValue.ToString("0000.00") & " Scale:" & FullScales(Channel).ToString("0000") & " ParamVal:" & FullScale.ToString("00000"))
         ' The packet data is the channel byte followed by the 16-bit value in host byte order.
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.SPAN_WEIGHT, New Byte() {Channel, DataBytes(0), DataBytes(1)}), AddressOf ProcessCalSpanRentadex)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CALIBRATE_SPAN, New Byte() {Channel, DataBytes(0), DataBytes(1)}), AddressOf ProcessCalSpanRentadex)
         QueueDynPacket(False, New RequestPacket(Packet.PacketCommand.GET_RAW_READINGS), AddressOf ProcessGetRawReadings)
     End Sub
 
@@ -1604,13 +1604,13 @@ Partial Public Class QuareNo
     Private Sub CalSpanUnitsRentadex(ByVal Channel As SignalChannel, ByVal SpanValue As Double)
         Dim DataBytes() As Byte
         Dim FullScale As Short
-        ' Same scaling as CalSpanRentadex, but sent with SET_CAL_VAL and without the surrounding
+        ' Same scaling as CalSpanRentadex, but sent with SET_CHANNEL_UNITS and without the surrounding
         ' raw readings.
         Dim FullScales() As Double = New Double(9) {1000, 100, 10, 1, 10, 1, 100, 1, 10, 1}
         FullScale = SpanValue * FullScales(Channel)
         DataBytes = BitConverter.GetBytes(FullScale)
 
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.SET_CAL_VAL, New Byte() {Channel, DataBytes(0), DataBytes(1)}), AddressOf ProcessCalSpanUnitsRentadex)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.SET_CHANNEL_UNITS, New Byte() {Channel, DataBytes(0), DataBytes(1)}), AddressOf ProcessCalSpanUnitsRentadex)
     End Sub
 
     Private Sub ProcessCalSpanUnitsRentadex(ByVal Data() As Byte, ByVal Param() As Byte)
@@ -1619,8 +1619,8 @@ Partial Public Class QuareNo
 
     Public Sub SetFanState(ByVal State As Boolean)
         Dim FanState As Byte = IIf(State, 1, 0)
-        ' Sends the same WARMUP_MOTOR command as SetMotor, with 1 for on and 0 for off.
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.WARMUP_MOTOR, New Byte() {FanState}), Nothing)
+        ' Sends the same CLY_MOTOR_ON_OFF command as SetMotor, with 1 for on and 0 for off.
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_MOTOR_ON_OFF, New Byte() {FanState}), Nothing)
     End Sub
 
     ''' <summary>
@@ -1664,11 +1664,11 @@ Partial Public Class QuareNo
     End Sub
 
     Private Sub GetFirmwareVersion()
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.DOWNLOAD_VERSION), AddressOf ProcessGetVersion)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.CLY_VERSION), AddressOf ProcessGetVersion)
     End Sub
 
     Private Sub GetHealthCheck()
-        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.RETURN_CAL_STATUS), AddressOf ProcessHealthCheck)
+        QueueDynPacket(True, New RequestPacket(Packet.PacketCommand.HEALTH_CHECK), AddressOf ProcessHealthCheck)
     End Sub
 
     ''' <summary>

@@ -5,6 +5,10 @@
 Friend Class ResponsePacket
     Inherits Packet
 
+    ''' <summary>
+    ''' The reply status, set only by the constructors.
+    ''' </summary>
+    Public ReadOnly Status As QuareNo.ResponseStatus
 
     ' ----------------------------------------------------------------------------------------------------------------------------
     ' CONSTRUCTOR - Constructor for a Response Packet.
