@@ -103,6 +103,15 @@ Public Class JobTests
         Assert.Equal({"DOWNLOAD_SPEED", "DOWNLOAD_HOT_SPEED", "DOWNLOAD_ACCEL", "DOWNLOAD_ACCEL", "DOWNLOAD_HOT_ACCEL", "DOWNLOAD_HOT_ACCEL", "START_AUTO_LOAD", "STOP_AUTO_LOAD"},
                      Received.Select(Function(Line) Line.Split(" "c)(0)).ToArray())
         Assert.All(Received, Sub(Line) Assert.EndsWith("ERROR_NONE", Line))
+
+        Dyn.AbsorberEnabled = True
+        Assert.True(Rig.WaitFor(Function() Dyn.AbsorberEnabled))
+        Dyn.AbsorberEnabled = False
+        Assert.True(Rig.WaitFor(Function() Not Dyn.AbsorberEnabled))
+        Dyn.SetMotor(Dyn.MotorState.On)
+        Assert.True(Rig.WaitFor(Function() Dyn.CurrentMotorStatus = Dyn.MotorStatus.Enabled))
+        Dyn.SetMotor(Dyn.MotorState.Off)
+        Assert.True(Rig.WaitFor(Function() Dyn.CurrentMotorStatus = Dyn.MotorStatus.Disabled))
     End Sub
 
     <Fact>

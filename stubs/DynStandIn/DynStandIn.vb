@@ -1,7 +1,9 @@
 ''' <summary>
 ''' Stand-in for the dyn controller, a device that is not rebuilt. It answers the utility's request
 ''' frames on one end of a pseudo-terminal pair, computing its readings through each channel's zero
-''' and gain from simulated inputs that it re-reads from a text file at every request.
+''' and gain from simulated inputs that it re-reads from a text file at every request. It keeps
+''' the absorber and the motor in the state last commanded, and the lift, and reports them in its
+''' status bytes; CLY_ESTOP turns the absorber and the motor off.
 ''' Usage: DynStandIn.exe PORT INPUTFILE. The input file holds key=value lines: speed (mph), torque
 ''' (lb-ft), weight (the load on the scale, lb), temperature (C) and power (on or off). Each command
 ''' received, except the GET_READINGS poll, is written to standard output.
@@ -19,6 +21,8 @@ Module DynStandIn
     Private Inputs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private InputFile As String
     Private LiftDown As Boolean = True
+    Private AbsorberOn As Boolean
+    Private MotorOn As Boolean
     Private PeakWeight As Double
 
     Sub Main(ByVal args() As String)
@@ -75,6 +79,15 @@ Module DynStandIn
                 LiftDown = False
             Case Packet.PacketCommand.LOWER_LIFT
                 LiftDown = True
+            Case Packet.PacketCommand.ENABLE_ABSORBER
+                AbsorberOn = True
+            Case Packet.PacketCommand.DISABLE_ABSORBER
+                AbsorberOn = False
+            Case Packet.PacketCommand.CLY_MOTOR_ON_OFF
+                MotorOn = Data(0) = 1
+            Case Packet.PacketCommand.CLY_ESTOP
+                AbsorberOn = False
+                MotorOn = False
             Case Packet.PacketCommand.RESET_PEAK_WEIGHT
                 PeakWeight = 0
             Case Packet.PacketCommand.CLY_VERSION
@@ -139,12 +152,12 @@ Module DynStandIn
     End Function
 
     ''' <summary>
-    ''' Byte 0: lift bit 0 (set while down), rollers moving bit 1, forward direction bit 5; byte 2:
-    ''' 240 V power bit 0.
+    ''' Byte 0: lift bit 0 (set while down), rollers moving bit 1, forward direction bit 5, motor
+    ''' running bit 7; byte 1: absorber active bit 0; byte 2: 240 V power bit 0.
     ''' </summary>
     Private Function StatusBytes() As Byte()
         Dim Power As String = If(Inputs.ContainsKey("power"), Inputs("power").ToLower, "on")
-        Return New Byte() {If(LiftDown, 1, 0) Or If(Number("speed") > 1, 2, 0) Or &H20, 0, If(Power = "off" Or Power = "0", 0, 1)}
+        Return New Byte() {If(LiftDown, 1, 0) Or If(Number("speed") > 1, 2, 0) Or &H20 Or If(MotorOn, &H80, 0), If(AbsorberOn, 1, 0), If(Power = "off" Or Power = "0", 0, 1)}
     End Function
 
     Private Function Input(ByVal Channel As Integer) As Double
