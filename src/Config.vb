@@ -246,14 +246,14 @@ Public MustInherit Class Config
         'Replaces LAVA datalogging function config_integer
         Dim tVal As String = ReadText(Section, Entry, DefaultValue.ToString())
         'If an entry exists but is corrupt, treat as if no entry exists
-        If Not IsNumeric(tVal) Then
+        ' Numeric text beyond Integer range counts as corrupt too.
+        If Not IsNumeric(tVal) OrElse CDbl(tVal) > Integer.MaxValue OrElse CDbl(tVal) < Integer.MinValue Then
             tVal = InvalidDefaultValue.ToString("0")
             'If the given value isn't right, we can't recover automatically.  An error is already given
             ' by try_entry in the old config file system.
             WriteText(Section, Entry, tVal)
         End If
-        ' CInt uses banker's rounding ("2.5" gives 2, "3.5" gives 4); numeric text beyond
-        ' Integer range passes IsNumeric and then throws OverflowException here.
+        ' CInt uses banker's rounding ("2.5" gives 2, "3.5" gives 4).
         Return CInt(tVal)
     End Function
 
@@ -278,9 +278,7 @@ Public MustInherit Class Config
         Dim tVal As String = ReadText(Section, Entry, DefaultValue.ToString())
         'If an entry exists but is corrupt, treat as if no entry exists
         If Not IsNumeric(tVal) Then
-            ' Format "0" drops the fraction of the invalid default: 1.25 is written and
-            ' returned as 1.
-            tVal = InvalidDefaultValue.ToString("0")
+            tVal = InvalidDefaultValue.ToString()
             'If the given value isn't right, we can't recover automatically.  An error is already given
             ' by try_entry in the old config file system.
             WriteText(Section, Entry, tVal)
@@ -364,12 +362,11 @@ Public MustInherit Class Config
                 StrValue = Value.ToString
             Case TypeOf Value Is DateTime
                 StrValue = XmlConvert.ToString(DirectCast(Value, DateTime), XmlDateTimeSerializationMode.Unspecified)
-            ' A Nothing value also ends up here, where Value.ToString() throws
-            ' NullReferenceException.
+            ' A Nothing value also ends up here and shows as ''.
             Case Else
                 EntryOK = False
-                WriteConfigLog("Config-WriteValue-Unknown type of '" & Value.ToString() & "'")
-                MsgBox("Config-WriteValue-Unknown type of '" & Value.ToString() & "'")
+                WriteConfigLog("Config-WriteValue-Unknown type of '" & Convert.ToString(Value) & "'")
+                MsgBox("Config-WriteValue-Unknown type of '" & Convert.ToString(Value) & "'")
         End Select
         If EntryOK Then
             WriteText(Section, Entry, StrValue, BackupControl)

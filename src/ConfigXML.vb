@@ -123,7 +123,8 @@ Public Class ConfigXML : Inherits ConfigFile
         If StepNode IsNot Nothing Then
             ' When deleting, every child of the target is removed (text and elements), but the
             ' target element itself stays.
-            For Each xnode As XmlNode In StepNode.ChildNodes
+            ' A copy of the child list, so that removing a child does not end the loop.
+            For Each xnode As XmlNode In StepNode.ChildNodes.Cast(Of XmlNode).ToArray()
                 If Not bDeleteFlag Then
                     If xnode.NodeType = XmlNodeType.Text Then
                         TextNode = xnode

@@ -1138,9 +1138,8 @@ Public MustInherit Class Dyn
 
                 '* Validate that the data to be selected is fresh and not old
                 Dim NewReadingTimeDeltaMS = (CurTicks - InDataPoints(LBound(InDataPoints)).Timestamp) / TimeSpan.TicksPerMillisecond
-                ' This is the timestamp of the last element minus the first. Its sign depends on
-                ' the order of the array.
-                Dim HistoryTimeDeltaMS = (InDataPoints(UBound(InDataPoints)).Timestamp - InDataPoints(LBound(InDataPoints)).Timestamp) / TimeSpan.TicksPerMillisecond
+                ' The array is newest first, so this is the newest timestamp minus the oldest.
+                Dim HistoryTimeDeltaMS = (InDataPoints(LBound(InDataPoints)).Timestamp - InDataPoints(UBound(InDataPoints)).Timestamp) / TimeSpan.TicksPerMillisecond
 
                 '* The newst reading should be HOT and the total reading window should no t be stale
                 If (NewReadingTimeDeltaMS <= MaxNewReadingDeltaMS And
@@ -1270,8 +1269,10 @@ Public MustInherit Class Dyn
                     pos1 = DoubleDataPoints.GetUpperBound(0) / 2
                     pos2 = pos1
                 Else
-                    pos1 = DoubleDataPoints.GetUpperBound(0) / 2
-                    pos2 = (DoubleDataPoints.GetUpperBound(0) / 2) - 1
+                    ' For an even count the two middle indexes: 4 values give UBound 3, so pos1 is
+                    ' 2 and pos2 is 1.
+                    pos1 = DoubleDataPoints.GetUpperBound(0) \ 2 + 1
+                    pos2 = DoubleDataPoints.GetUpperBound(0) \ 2
                     If (pos2 < 0) Then
                         pos2 = pos1
                     End If

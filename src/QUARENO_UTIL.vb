@@ -70,8 +70,9 @@ Module QUARENO_UTIL
                 frmUtil.ShowDialog()
 
             Catch ex As Exception
-                ' Errors from the form are only logged and leave the exit status unchanged.
+                ' Errors from the form are logged and end the program with an error status.
                 WriteLog(1, "Main", "ex:'" & ex.Message & "'")
+                iExitStatus = QUARENOExitStatus.ExitInitializationError
             End Try
         End If
         WriteLog(1, "Main", "Exiting ... Exit status:" & iExitStatus.ToString("0"))

@@ -23,11 +23,12 @@ Public Class QUARENO_Util_Form
         End Try
 
         ' If the constructor threw, MyDyn is Nothing; the error is shown for 2 seconds and then
-        ' the form closes.
+        ' the form closes, without starting the timers.
         If IsNothing(CommonData.MyDyn) Then
             UpdateInfo1Text("Error starting dyn ...")
             Threading.Thread.Sleep(2000)
             Me.Close()
+            Exit Sub
         End If
 
         tmrUpdate.Start()
@@ -532,9 +533,9 @@ Public Class QUARENO_Util_Form
         lblTorqueData.Text = CommonData.LastDynTorque.ToString("000.00")
         lblWeightData.Text = CommonData.LastDynWeight.ToString("00000")
 
-        ' The properties are read every 5 seconds, or on every tick while the com port label is
-        ' still empty, so the first tick fills it in.
-        If Date.Now.Subtract(dtLastMiscDataUpdateTime).TotalMilliseconds > 5000 Or lblComPortData.Text = "" Then
+        ' With a dyn, the properties are read every 5 seconds, or on every tick while the com
+        ' port label is still empty, so the first tick fills it in.
+        If Not IsNothing(CommonData.MyDyn) AndAlso (Date.Now.Subtract(dtLastMiscDataUpdateTime).TotalMilliseconds > 5000 Or lblComPortData.Text = "") Then
             ' only update every 5 seconds ....
             ' update dyn properties in variable for use by other routines
             CommonData.LastDynProperties = CommonData.MyDyn.Properties

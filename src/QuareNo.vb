@@ -137,13 +137,19 @@ Partial Public Class QuareNo
                 Debug.WriteLine(String.Format("Issuing {0}", ThisQueueEntry.EntryRequestPacket.Command.ToString))
             End If
             LogFunctions.WriteLog(LogFunctions.LogLevels.Warning, "DynHandler", "Issuing-Cmd:" & ThisQueueEntry.EntryRequestPacket.Command.ToString & "  ErrorCount:" & CommErrorCount.ToString)
-            Dim LocalResponsePacket = IssueCommand(ThisQueueEntry.EntryRequestPacket)
-            ' A failed exchange yields Nothing. The failure is already counted and logged in
-            ' IssueCommand, so the entry is dropped without being retried or re-queued.
-            If LocalResponsePacket Is Nothing Then
-            Else
-                ProcessResponse(LocalResponsePacket, ThisQueueEntry)
-            End If
+            ' An exception from the port or from a process delegate drops this entry only; it is
+            ' logged and the loop goes on with the next command.
+            Try
+                Dim LocalResponsePacket = IssueCommand(ThisQueueEntry.EntryRequestPacket)
+                ' A failed exchange yields Nothing. The failure is already counted and logged in
+                ' IssueCommand, so the entry is dropped without being retried or re-queued.
+                If LocalResponsePacket Is Nothing Then
+                Else
+                    ProcessResponse(LocalResponsePacket, ThisQueueEntry)
+                End If
+            Catch ex As Exception
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "DynHandler", "ex:'" & ex.Message & "'")
+            End Try
 
             ' Keeps a gap of at least 50 ms between commands. AbortRequested is checked only
             ' between commands, so a stop request waits for the command in flight, including its
@@ -191,6 +197,9 @@ Partial Public Class QuareNo
         ' counter reads 0 or 1 for the attempt that succeeded and 2 when both failed, which is
         ' what the final log line shows.
         For CommandRetryCounter = 0 To 1
+            ' Each attempt starts Pending, so a retry after a timeout or bad checksum reads its
+            ' own reply.
+            LastCommStatus = Dyn.DynCommStatus.Pending
             CheckSumBytesRead = 0
             HeaderBytesRead = 0
             DataBytesRead = 0
@@ -865,6 +874,8 @@ Partial Public Class QuareNo
 
 
     Public Overrides Sub SetTorque(ByVal Torque As Double, ByVal Units As UnitConversion.Torque.TorqueUnits)
+        ' The device takes foot-pounds.
+        Torque = UnitConversion.Torque.Convert(Torque, Units, UnitConversion.Torque.TorqueUnits.TorqueUnitsFootPounds)
         LogFunctions.WriteLog(LogFunctions.LogLevels.Critical, "SetTorque", String.Format("Value:{0:###0.00}", Torque))
         ' At or below 0.1 the setpoint is zeroed and the absorber released. Otherwise the value is
         ' sent in tenths as a signed 16-bit number, so 12.34 goes out as 123. Values above about
@@ -1378,7 +1389,8 @@ Partial Public Class QuareNo
     Private Function LinearInterpolate(ByVal X1 As Double, ByVal Y1 As Double, ByVal X2 As Double, ByVal Y2 As Double, ByVal XTarget As Double) As Double
         Dim B1 As Double
         Dim M1 As Double
-        Dim Result As Double = 0
+        ' Equal end values give the constant line Y1.
+        Dim Result As Double = Y1
 
         If Not (Y2 - Y1) = 0 Then
             M1 = (Y2 - Y1) / (X2 - X1)

@@ -112,6 +112,11 @@ Public Class JobTests
         Assert.True(Rig.WaitFor(Function() Dyn.CurrentMotorStatus = Dyn.MotorStatus.Enabled))
         Dyn.SetMotor(Dyn.MotorState.Off)
         Assert.True(Rig.WaitFor(Function() Dyn.CurrentMotorStatus = Dyn.MotorStatus.Disabled))
+
+        ' The setpoint goes out in tenths of a foot-pound, whatever units it is given in.
+        Peer.Dyn().SetTorque(100, Torque.TorqueUnits.TorqueUnitsMeterNewtons)
+        Dim Tenths As Short = CShort(Torque.Convert(100, Torque.TorqueUnits.TorqueUnitsMeterNewtons, Torque.TorqueUnits.TorqueUnitsFootPounds) * 10)
+        Assert.True(Rig.WaitFor(Function() Peer.TorqueValue = Tenths))
     End Sub
 
     <Fact>
@@ -128,6 +133,13 @@ Public Class JobTests
         Assert.Equal("7", Xml.SelectSingleNode("/CONFIG/Test/Job/Missing").InnerText)
         Assert.Equal("abc", Xml.SelectSingleNode("/CONFIG/Test/Job/Written").InnerText)
         Assert.Equal("abc", Cfg.ReadText("Test/Job", "Written", "default"))
+
+        ' Deleting an entry removes all of its children.
+        Cfg.WriteText("Test/Job/List", "A", "1")
+        Cfg.WriteText("Test/Job/List", "B", "2")
+        Cfg.DeleteElement("Test/Job", "List")
+        Xml.Load(FileName)
+        Assert.Equal(0, Xml.SelectSingleNode("/CONFIG/Test/Job/List").ChildNodes.Count)
     End Sub
 
     <Fact>

@@ -1,11 +1,15 @@
 ''' <summary>
 ''' A second QuareNo, built as the program builds one, on its own pty pair (tests/run starts it),
 ''' whose other end this module answers: good replies, or replies with a bad checksum or a wrong
-''' echo, as Mode says. It keeps the commands received and the last DOWNLOAD_SPEED table.
+''' echo, as Mode says; "retry" spoils the checksum of every other reply and "short" cuts the
+''' GET_READINGS reply to four bytes. It keeps the commands received, the last DOWNLOAD_SPEED
+''' table and the last SEND_TORQUE_VALUE.
 ''' </summary>
 Module Peer
     Public Mode As String = "good"
     Public SpeedTable() As Byte
+    Public TorqueValue As Short
+    Private Replies As Integer
     Private Received As New List(Of Byte)
     Private MyDyn As Dyn
 
@@ -49,17 +53,20 @@ Module Peer
                 Received.Add(Command)
             End SyncLock
             If Command = Packet.PacketCommand.DOWNLOAD_SPEED Then SpeedTable = Rest.Take(Rest.Length - 1).ToArray()
+            If Command = Packet.PacketCommand.SEND_TORQUE_VALUE Then TorqueValue = BitConverter.ToInt16(Rest, 0)
+            Replies += 1
 
             ' Readings: lift down, forward, 240 V power; health check and cal values all zero.
             Dim Data() As Byte = New Byte() {}
             If Command = Packet.PacketCommand.GET_READINGS Then Data = New Byte(18) {} : Data(16) = &H21 : Data(18) = 1
+            If Command = Packet.PacketCommand.GET_READINGS AndAlso Mode = "short" Then Data = New Byte(3) {}
             If Command = Packet.PacketCommand.HEALTH_CHECK Then Data = New Byte(10) {}
             If Command = Packet.PacketCommand.GET_CAL_VALUES Then Data = New Byte(11) {}
             Dim Frame As New List(Of Byte) From {Command, CByte(4 + Data.Length), 0}
             Frame.AddRange(Data)
             Dim Checksum As Byte = 0
             For Each b As Byte In Frame : Checksum = Packet.UpdateChecksum(Checksum, b) : Next
-            Frame.Add(If(Mode = "checksum", CByte((Checksum + 1) And &HFF), Checksum))
+            Frame.Add(If(Mode = "checksum" OrElse (Mode = "retry" AndAlso Replies Mod 2 = 1), CByte((Checksum + 1) And &HFF), Checksum))
             If Mode = "echo" Then Frame(0) = CByte(Command Xor 1)
             Port.Write(Frame.ToArray(), 0, Frame.Count)
         Loop

@@ -79,6 +79,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub GoodRetryIsTakenAndAShortReplyStopsNoPolling()
+        Dim Dyn = Peer.Dyn()
+        Assert.True(Rig.WaitFor(Function() Dyn.IsReady))
+        ' Every first attempt has a bad checksum and every second one is good.
+        Peer.Mode = "retry"
+        Assert.False(Rig.WaitFor(Function() Not Dyn.IsReady, 3))
+        ' A reply too short for its handler drops that reply only.
+        Dim Polls As Integer = Peer.Count(Packet.PacketCommand.GET_READINGS)
+        Peer.Mode = "short"
+        Assert.True(Rig.WaitFor(Function() Peer.Count(Packet.PacketCommand.GET_READINGS) > Polls + 3))
+        Peer.Mode = "good"
+        Polls = Peer.Count(Packet.PacketCommand.GET_READINGS)
+        Assert.True(Rig.WaitFor(Function() Peer.Count(Packet.PacketCommand.GET_READINGS) > Polls + 3))
+    End Sub
+
+    <Fact>
     Public Sub AsmLoadCorrectionIsLimitedToTwoDownAndOneUp()
         ' The peer's slopes are 0.7 at 15 mph and 1.2 at 25 mph: 10 hp becomes 8 and 11 hp.
         Dim Dyn = Peer.Dyn()
@@ -107,7 +123,7 @@ Public Class RuleTests
         Dim Cfg = Config.GetInstance(FileName)
         Assert.Equal(9, Cfg.ReadInteger("S", "Int", 5, 9))
         Assert.Equal("9", Cfg.ReadText("S", "Int", ""))
-        Assert.Equal(1, Cfg.ReadDouble("S", "Dbl", 5, 1.25))
+        Assert.Equal(1.25, Cfg.ReadDouble("S", "Dbl", 5, 1.25))
         Assert.True(Cfg.ReadBoolean("S", "Yes", False))
         Assert.False(Cfg.ReadBoolean("S", "No", True))
     End Sub
@@ -118,6 +134,7 @@ Public Class RuleTests
         Dim Points = {10.0, 1, 2, 3, 100}.Select(Function(Value) New Dyn.DataPoint(Value, Now)).ToArray()
         Assert.Equal(3, Dyn.DynFilterDataPoint("Median", Points, 1, 5).Value)
         Assert.Equal(23.2, Dyn.DynFilterDataPoint("Average", Points, 1, 5).Value, 6)
+        Assert.Equal(6, Dyn.DynFilterDataPoint("Median", Points.Where(Function(Point) Point.Value <> 3).ToArray(), 1, 4).Value)
         Assert.Equal(10, Dyn.DynFilterDataPoint("Median", Points, 1000, 5).Value)
         Dim Stale = Points.Select(Function(Point) New Dyn.DataPoint(Point.Value, Now - 3 * TimeSpan.TicksPerSecond)).ToArray()
         Assert.Equal(10, Dyn.DynFilterDataPoint("Median", Stale, 1, 5).Value)
