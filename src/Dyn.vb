@@ -595,9 +595,9 @@ Public MustInherit Class Dyn
     ''' Called to initiate the Zero calibration process of the 
     ''' specified channel.
     ''' </summary>
-    ''' <param name="signal">Signal to ZERO</param>
+    ''' <param name="signal">Signal to ZERO, or Nothing for both torque channels</param>
     ''' <remarks></remarks>
-    Public Overridable Sub CalZero(ByVal signal As DynSignal)
+    Public Overridable Sub CalZero(ByVal signal As DynSignal?)
 
         '* By default all derived classes perform no function for this method
         '* Derived classes must override this method if they require the function.

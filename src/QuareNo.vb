@@ -1526,7 +1526,7 @@ Partial Public Class QuareNo
 
     End Sub
 
-    Public Overrides Sub CalZero(ByVal signal As DynSignal)
+    Public Overrides Sub CalZero(ByVal signal As DynSignal?)
         MyBase.CalZero(signal)
         If IsNothing(signal) Then
             CalZeroRentadex(SignalChannel.TORQUE)
