@@ -533,9 +533,9 @@ Public Class QUARENO_Util_Form
         lblTorqueData.Text = CommonData.LastDynTorque.ToString("000.00")
         lblWeightData.Text = CommonData.LastDynWeight.ToString("00000")
 
-        ' With a dyn, the properties are read every 5 seconds, or on every tick while the com
-        ' port label is still empty, so the first tick fills it in.
-        If Not IsNothing(CommonData.MyDyn) AndAlso (Date.Now.Subtract(dtLastMiscDataUpdateTime).TotalMilliseconds > 5000 Or lblComPortData.Text = "") Then
+        ' The properties are read every 5 seconds, or on every tick while the com port label is
+        ' still empty, so the first tick fills it in.
+        If Date.Now.Subtract(dtLastMiscDataUpdateTime).TotalMilliseconds > 5000 Or lblComPortData.Text = "" Then
             ' only update every 5 seconds ....
             ' update dyn properties in variable for use by other routines
             CommonData.LastDynProperties = CommonData.MyDyn.Properties
