@@ -152,12 +152,12 @@ Public MustInherit Class Config
         'Replaces LAVA datalogging routine config_latch
         ' Will open and evaluate config file, and keep module level copy for access
         ' Gets called only once at init, setting global variable
-        WriteLog(1, "Config-GetInstance", "NameA:'" & ConfigFileName & "'")
+        WriteLog(LogLevels.Alert, "Config-GetInstance", "NameA:'" & ConfigFileName & "'")
         ' The key is only the text given with ".XML" added when there is no extension,
         ' upper-cased: ".\config" and ".\CONFIG.XML" share one instance, but "CONFIG.XML" and
         ' ".\CONFIG.XML" get separate instances even though they name the same file.
         ConfigFileName = ConfigFile.CanonicalizeFileName(ConfigFileName).ToUpper()
-        WriteLog(1, "Config-GetInstance", "NameB:'" & ConfigFileName & "'")
+        WriteLog(LogLevels.Alert, "Config-GetInstance", "NameB:'" & ConfigFileName & "'")
         ' The lock covers lookup, construction, Initialize and Add, so concurrent first calls
         ' for one name create a single instance and a single file watcher.
         SyncLock ConfigDictionary
@@ -179,7 +179,7 @@ Public MustInherit Class Config
                 ' still returns Nothing instead of throwing.
                 Try
                     Dim InnerMessage As String = If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message)
-                    WriteLog(1, "Config-GetInstance", "Nam:'" & ConfigFileName & "'" & "ex:'" & ex.Message & "'" & "iex:'" & InnerMessage & "'")
+                    WriteLog(LogLevels.Alert, "Config-GetInstance", "Nam:'" & ConfigFileName & "'" & "ex:'" & ex.Message & "'" & "iex:'" & InnerMessage & "'")
                     If (bDisplayErrorFlag) Then
                         MsgBox("Config-GetInstance Error." & vbCrLf & "Name:'" & ConfigFileName & "'" & vbCrLf & "Err:'" & InnerMessage & "'", MsgBoxStyle.OkOnly, "Config Error")
                     End If

@@ -9,7 +9,7 @@ Public Class ConfigXML : Inherits ConfigFile
     Protected Friend Sub New(ConfigFileName As String)
         MyBase.New(ConfigFileName)
 
-        LogFunctions.WriteLog(1, "ConfigXML-New", "Nam:'" + ConfigFileName + "'")
+        LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ConfigXML-New", "Nam:'" + ConfigFileName + "'")
 
         Dim DebugFileName = "D:\CONFIG.DEB"
         Dim F As Integer = 0
@@ -161,7 +161,7 @@ Public Class ConfigXML : Inherits ConfigFile
                 ' Errors are logged and the result is an empty string.
                 RetString = GetTextNodeText(XmlEntryElement).Trim
             Catch ex As System.Exception
-                LogFunctions.WriteLog(1, "ConfigXML-ReadText", "Sec:'" + Section + "' Ent:'" + Entry + "' Dft:'" + DefaultValue + "'  ex:'" + ex.Message + "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ConfigXML-ReadText", "Sec:'" + Section + "' Ent:'" + Entry + "' Dft:'" + DefaultValue + "'  ex:'" + ex.Message + "'")
             End Try
             TempString = RetString
 

@@ -340,7 +340,7 @@ Public MustInherit Class Dyn
         InitLog("OnCreate")
 
         ' InitLog must run before this first WriteLog.
-        WriteLog(1, "OnCreate", "Dyne-'" & Me.GetType.Name & "' CfgIner:" & MyInertiaPounds.ToString("0") &
+        WriteLog(LogLevels.Alert, "OnCreate", "Dyne-'" & Me.GetType.Name & "' CfgIner:" & MyInertiaPounds.ToString("0") &
                  " CfgRD:" & MyRollDiameterInches.ToString("0.00") & " HasWght:" & MyHasWeightScale.ToString)
 
         ' The property collection is created only at the end of construction. SetProperty and
@@ -403,7 +403,7 @@ Public MustInherit Class Dyn
 
             dRollDiameter = Length.Convert(MyRollDiameterInches, Length.LengthUnits.LengthUnitsInches, Units)
             ' This logs the stored inches value, not the converted value that is returned.
-            WriteLog(3, "RollDiameter", Me.GetType.Name & "-Get:" & MyRollDiameterInches.ToString("00.00"))
+            WriteLog(LogLevels.Error, "RollDiameter", Me.GetType.Name & "-Get:" & MyRollDiameterInches.ToString("00.00"))
             Return (dRollDiameter)
 
         End Get
@@ -419,7 +419,7 @@ Public MustInherit Class Dyn
             ' The factor is recomputed whenever the diameter changes. Otherwise, power and torque
             ' conversions would keep using the old diameter.
             MyTorqueToHPConversionFactor = CalculateTorqueToHPConversionFactor(MyRollDiameterInches)
-            WriteLog(3, "RollDiameter", Me.GetType.Name & "-Set:" & MyRollDiameterInches.ToString("00.00"))
+            WriteLog(LogLevels.Error, "RollDiameter", Me.GetType.Name & "-Set:" & MyRollDiameterInches.ToString("00.00"))
 
         End Set
 
@@ -942,7 +942,7 @@ Public MustInherit Class Dyn
             Prop.SetValue(Value)
 
         Catch ex As Exception
-            WriteLog(1, "SetProperty", "ex:'" & ex.Message & "'")
+            WriteLog(LogLevels.Alert, "SetProperty", "ex:'" & ex.Message & "'")
             ' MsgBox is modal, so the calling thread waits here until the box is dismissed.
             MsgBox("Error setting dyn property value '" & ex.Message & "'")
         End Try
@@ -1196,7 +1196,7 @@ Public MustInherit Class Dyn
                     End If
                     ' This logs only when the freshness window passed. Stale input returns
                     ' silently.
-                    WriteLog(4, "FilterDataPoint", sLogID &
+                    WriteLog(LogLevels.Warning, "FilterDataPoint", sLogID &
                                   "Cnt:" & DoubleDataPoints.Length.ToString("00") &
                                   " Mn:" & DoubleMin.ToString("+000.00;-000.00") &
                                   " Mx:" & DoubleMax.ToString("+000.00;-000.00") &
@@ -1210,7 +1210,7 @@ Public MustInherit Class Dyn
                 End If
 
             Catch ex As Exception
-                WriteLog(1, "FilterDataPoint", sLogID & "ex:'" & ex.Message & "'")
+                WriteLog(LogLevels.Alert, "FilterDataPoint", sLogID & "ex:'" & ex.Message & "'")
             End Try
         End If
 
@@ -1236,7 +1236,7 @@ Public MustInherit Class Dyn
             sInDataSize &= ")"
         End If
 
-        WriteLog(5, "DataPointMedian", sLogID & "InLen:" & sInDataSize & "   Size:" & MedianSize.ToString("0"))
+        WriteLog(LogLevels.Notice, "DataPointMedian", sLogID & "InLen:" & sInDataSize & "   Size:" & MedianSize.ToString("0"))
 
         ' A size of 0 or less skips the median entirely and returns value 0, stamped with the
         ' current time.
@@ -1283,10 +1283,10 @@ Public MustInherit Class Dyn
                 RetVal = New DataPoint((DoubleDataPoints(pos1) + DoubleDataPoints(pos2)) / 2, InDataPoints(0).Timestamp)
 
             Catch ex As Exception
-                WriteLog(1, "DataPointMedian", sLogID & "ex:'" & ex.Message & "'")
+                WriteLog(LogLevels.Alert, "DataPointMedian", sLogID & "ex:'" & ex.Message & "'")
             End Try
         End If
-        WriteLog(4, "DataPointMedian", sLogID & "Ret:" & RetVal.Value.ToString("0.00") &
+        WriteLog(LogLevels.Warning, "DataPointMedian", sLogID & "Ret:" & RetVal.Value.ToString("0.00") &
                 " @ " & New Date(RetVal.Timestamp).ToString("HH:mm:ss.ff"))
         Return (RetVal)
 
@@ -1310,7 +1310,7 @@ Public MustInherit Class Dyn
             sInDataSize &= ")"
         End If
 
-        WriteLog(5, "DataPointAverage", sLogID & "InLen:" & sInDataSize & "   Size:" & AverageSize.ToString("0"))
+        WriteLog(LogLevels.Notice, "DataPointAverage", sLogID & "InLen:" & sInDataSize & "   Size:" & AverageSize.ToString("0"))
 
         ' A size of 0 or less skips averaging and returns value 0, stamped with the current time.
         If (Not IsNothing(InDataPoints) AndAlso InDataPoints.Length > 0 And AverageSize > 0) Then
@@ -1333,10 +1333,10 @@ Public MustInherit Class Dyn
                 RetVal = New DataPoint(Sum / AverageSize, InDataPoints(0).Timestamp)
 
             Catch ex As Exception
-                WriteLog(1, "DataPointAverage", sLogID & "ex:'" & ex.Message & "'")
+                WriteLog(LogLevels.Alert, "DataPointAverage", sLogID & "ex:'" & ex.Message & "'")
             End Try
         End If
-        WriteLog(4, "DataPointAverage", sLogID &
+        WriteLog(LogLevels.Warning, "DataPointAverage", sLogID &
                  "Ret:" & RetVal.Value.ToString("0.00") &
                 " @ " & New Date(RetVal.Timestamp).ToString("HH:mm:ss.ff"))
         Return (RetVal)

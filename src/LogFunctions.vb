@@ -62,9 +62,9 @@ Module LogFunctions
                 End If
                 ' WriteLog takes the same lock again on this thread. SyncLock is re-entrant, so
                 ' this does not deadlock.
-                WriteLog(1, "", "")
-                WriteLog(1, "", "++++++++++++++++++++++++++++++++++++++++++++++++++")
-                WriteLog(1, tag, "LogLevel:" + MyLogLevel.ToString)
+                WriteLog(LogLevels.Alert, "", "")
+                WriteLog(LogLevels.Alert, "", "++++++++++++++++++++++++++++++++++++++++++++++++++")
+                WriteLog(LogLevels.Alert, tag, "LogLevel:" + MyLogLevel.ToString)
             End If
         End SyncLock
     End Sub
@@ -74,8 +74,8 @@ Module LogFunctions
             If MyLogger IsNot Nothing Then
                 ' These lines must come before MyLogger is cleared, because WriteLog drops
                 ' everything once it is Nothing.
-                WriteLog(1, tag, "DisposeLog")
-                WriteLog(1, "", "--------------------------------------------------")
+                WriteLog(LogLevels.Alert, tag, "DisposeLog")
+                WriteLog(LogLevels.Alert, "", "--------------------------------------------------")
                 MyLogger = Nothing
             End If
         End SyncLock

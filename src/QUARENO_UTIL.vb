@@ -10,7 +10,7 @@ Module QUARENO_UTIL
         Try
             Console.WriteLine(MyProgramName & "-Starting ...")
         Catch ex As Exception
-            WriteLog(1, "Main", "ex1:'" & ex.Message & "'")
+            WriteLog(LogLevels.Alert, "Main", "ex1:'" & ex.Message & "'")
             MsgBox("Error during initialization ...", MsgBoxStyle.Critical, Nothing)
             iExitStatus = QUARENOExitStatus.ExitInitializationError
         End Try
@@ -22,7 +22,7 @@ Module QUARENO_UTIL
             BasePath = System.Windows.Forms.Application.StartupPath
             sFolder = BasePath
             PrimaryConfigFile = BasePath
-            WriteLog(1, "Main", "PrimaryConfileFile:'" & PrimaryConfigFile & "'")
+            WriteLog(LogLevels.Alert, "Main", "PrimaryConfileFile:'" & PrimaryConfigFile & "'")
             ' Climbs until the parent is the drive root, so the result is the top folder under it:
             ' D:\CAVIP\BIN\UTIL gives D:\CAVIP. Starting in the root itself skips the loop.
             Do Until sFolder.Length <= 3
@@ -37,7 +37,7 @@ Module QUARENO_UTIL
             If Right(PrimaryConfigFile, 1) <> "\" Then PrimaryConfigFile &= "\"
             BasePathConfig = PrimaryConfigFile & "Config\"
             PrimaryConfigFile &= "DATA\CONFIG.XML"
-            WriteLog(1, "Main", "BP:'" & BasePath & "' PC:'" & PrimaryConfigFile & "' BPC:'" & BasePathConfig & "'")
+            WriteLog(LogLevels.Alert, "Main", "BP:'" & BasePath & "' PC:'" & PrimaryConfigFile & "' BPC:'" & BasePathConfig & "'")
             ' Check if we have found the required CONFIG.XML file 
             If Dir(PrimaryConfigFile) = "" Then
                 BasePathConfig = "D:\CAVIP\Config\"
@@ -51,13 +51,13 @@ Module QUARENO_UTIL
                 BasePathConfig = "D:\VAVIP\Config\"
                 PrimaryConfigFile = "D:\VAVIP\DATA\CONFIG.XML"
             End If
-            WriteLog(1, "Main", "BP:'" & BasePath & "' PC:'" & PrimaryConfigFile & "' BPC:'" & BasePathConfig & "'")
+            WriteLog(LogLevels.Alert, "Main", "BP:'" & BasePath & "' PC:'" & PrimaryConfigFile & "' BPC:'" & BasePathConfig & "'")
             ' Now read configuration/settings
             Try
                 MyConfig = Config.GetInstance(PrimaryConfigFile, True)
                 LastDynHasWeight = MyConfig.ReadBoolean("Dyn/Default", "HasWeightScale", True)
             Catch ex As Exception
-                WriteLog(1, "Main", "ex2:'" & ex.Message & "'")
+                WriteLog(LogLevels.Alert, "Main", "ex2:'" & ex.Message & "'")
                 MsgBox("Unable to obtain required configuration information ...", MsgBoxStyle.Critical, Nothing)
                 iExitStatus = QUARENOExitStatus.ExitMissingInformation
             End Try
@@ -71,11 +71,11 @@ Module QUARENO_UTIL
 
             Catch ex As Exception
                 ' Errors from the form are logged and end the program with an error status.
-                WriteLog(1, "Main", "ex:'" & ex.Message & "'")
+                WriteLog(LogLevels.Alert, "Main", "ex:'" & ex.Message & "'")
                 iExitStatus = QUARENOExitStatus.ExitInitializationError
             End Try
         End If
-        WriteLog(1, "Main", "Exiting ... Exit status:" & iExitStatus.ToString("0"))
+        WriteLog(LogLevels.Alert, "Main", "Exiting ... Exit status:" & iExitStatus.ToString("0"))
         Console.WriteLine(MyProgramName & "-Exiting ...")
         Environment.[Exit](iExitStatus)
         End

@@ -19,7 +19,7 @@ Public Class QUARENO_Util_Form
         Try
             CommonData.MyDyn = New QuareNo()
         Catch ex As Exception
-            LogFunctions.WriteLog(1, "OnLoad", "ex:'" & ex.Message & "'")
+            LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "OnLoad", "ex:'" & ex.Message & "'")
         End Try
 
         ' If the constructor threw, MyDyn is Nothing; the error is shown for 2 seconds and then
@@ -77,7 +77,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "ZeroSpeed", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ZeroSpeed", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Zero error ... '" & ex.Message & "'")
 
             End Try
@@ -117,7 +117,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "ZeroTorque", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ZeroTorque", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Zero error ... '" & ex.Message & "'")
 
             End Try
@@ -155,7 +155,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "ZeroWeight", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ZeroWeight", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Zero error ... '" & ex.Message & "'")
 
             End Try
@@ -203,7 +203,7 @@ Public Class QUARENO_Util_Form
                 ' The span value is half the target, e.g. target 4000 gives span 2000.0.
                 CommonData.LastAxleWeightSpanValue = CommonData.LastUserTargetWeight / 2
 
-                LogFunctions.WriteLog(1, "SpanWeight", "Units:" & CommonData.LastAxleWeightUnitsValue.ToString("0.0") & " Span:" & CommonData.LastAxleWeightSpanValue.ToString("0.0"))
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "SpanWeight", "Units:" & CommonData.LastAxleWeightUnitsValue.ToString("0.0") & " Span:" & CommonData.LastAxleWeightSpanValue.ToString("0.0"))
 
                 WaitForCommandsComplete(20)
                 CommonData.MyDyn.LastDynError = Dyn.DynErrors.ERROR_NO_ERROR
@@ -226,7 +226,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "SpanWeight", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "SpanWeight", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Span error ... '" & ex.Message & "'")
 
             End Try
@@ -263,7 +263,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "LiftUp", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "LiftUp", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Command error ... '" & ex.Message & "'")
 
             End Try
@@ -299,7 +299,7 @@ Public Class QUARENO_Util_Form
                 End If
 
             Catch ex As Exception
-                LogFunctions.WriteLog(1, "LiftDown", "ex:'" & ex.Message & "'")
+                LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "LiftDown", "ex:'" & ex.Message & "'")
                 UpdateInfo1Text("Command error ... '" & ex.Message & "'")
 
             End Try
@@ -410,7 +410,7 @@ Public Class QUARENO_Util_Form
         Dim bSetIndex As Boolean
 
         If sText.Length > 0 Then
-            LogFunctions.WriteLog(2, "Info1", sText)
+            LogFunctions.WriteLog(LogFunctions.LogLevels.Critical, "Info1", sText)
         End If
 
         lblInfo1.Text = sText
