@@ -55,7 +55,7 @@ Module QUARENO_UTIL
             ' Now read configuration/settings
             Try
                 MyConfig = Config.GetInstance(PrimaryConfigFile, True)
-                LastDynHasWeight = MyConfig.ReadBoolean("Dyn/Default", "HasWeightScale", True)
+                LastDynHasWeight = MyConfig.ReadBoolean(ConfigSection, "HasWeightScale", True)
             Catch ex As Exception
                 WriteLog(LogLevels.Alert, "Main", "ex2:'" & ex.Message & "'")
                 MsgBox("Unable to obtain required configuration information ...", MsgBoxStyle.Critical, Nothing)

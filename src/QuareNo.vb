@@ -1512,8 +1512,8 @@ Partial Public Class QuareNo
     End Sub
 
     Private Sub CalFullScales()
-        CalFullScale(&H4, 2750)
-        CalFullScale(&H8, 2750)
+        CalFullScale(SignalChannel.TORQUE, 2750)
+        CalFullScale(SignalChannel.TORQUE_REVERSE, 2750)
     End Sub
 
     Private Sub CalFullScale(ByVal Channel As Byte, ByVal FullScale As Short)
