@@ -68,8 +68,8 @@ Partial Public Class QuareNo
     'queue entry consists of both queue control flags and a DYN packet object.  The 
     'queue control flags determine processing of the DYN packet.
     Private Class QueueEntry
-        Public Sub New(ByVal RecordErrordFlag As Boolean, ByVal EntryRequestPacket As RequestPacket, ByVal EntryProcessDelegate As ProcessDelegate)
-            Me.EntryRecordErrorFlag = RecordErrordFlag
+        Public Sub New(ByVal RecordErrorFlag As Boolean, ByVal EntryRequestPacket As RequestPacket, ByVal EntryProcessDelegate As ProcessDelegate)
+            Me.EntryRecordErrorFlag = RecordErrorFlag
             Me.EntryRequestPacket = EntryRequestPacket
             Me.EntryProcessDelegate = EntryProcessDelegate
         End Sub
@@ -174,7 +174,7 @@ Partial Public Class QuareNo
 
         'Let's do some work and send the command
         Dim CalcChecksum As Byte
-        Dim CalcChangeChecksum As Byte
+        Dim ReceivedChecksum As Byte
         Dim CheckSumBytesRead As Integer = 0
         Dim HeaderBytesRead As Integer = 0
         Dim HeaderByteArray(2) As Byte
@@ -222,7 +222,7 @@ Partial Public Class QuareNo
                     DataBytesRead = 0
                     TotalBytesRead = 0
                     CalcChecksum = 0
-                    CalcChangeChecksum = 0
+                    ReceivedChecksum = 0
 
                     'Read the header from the Dyn so that we know what and how much data
                     'follows
@@ -272,7 +272,7 @@ Partial Public Class QuareNo
                         End If
 
                         If LastCommStatus = Dyn.DynCommStatus.Pending Then
-                            CalcChangeChecksum = 0
+                            ReceivedChecksum = 0
                             If DataBytesRead > 0 Then
                                 For Each ThisByte As Byte In DataByteArray
                                     CalcChecksum = Packet.UpdateChecksum(CalcChecksum, ThisByte)
@@ -282,10 +282,10 @@ Partial Public Class QuareNo
                             ' with the single byte that follows them. A mismatch marks BadChecksum
                             ' and the attempt is repeated.
                             Try
-                                CalcChangeChecksum = CByte(DynCommPort.ReadByte)
+                                ReceivedChecksum = CByte(DynCommPort.ReadByte)
                                 CheckSumBytesRead += 1
                                 TotalBytesRead += 1
-                                If CalcChangeChecksum = CalcChecksum Then
+                                If ReceivedChecksum = CalcChecksum Then
                                     ReturnResponsePacket = New ResponsePacket(CType(HeaderByteArray(0), Packet.PacketCommand), CType(HeaderByteArray(2), ResponseStatus), DataByteArray)
                                     LastCommStatus = Dyn.DynCommStatus.Success
                                 Else
@@ -318,7 +318,7 @@ Partial Public Class QuareNo
                             LogStr.Append(String.Format(" {0:X2}", DataByteArray(ThisByteNo)))
                         Next
                     End If
-                    If CheckSumBytesRead > 0 Then LogStr.Append(String.Format(" {0:X2}", CalcChangeChecksum))
+                    If CheckSumBytesRead > 0 Then LogStr.Append(String.Format(" {0:X2}", ReceivedChecksum))
                     If HeaderBytesRead > 0 Then
                         LogStr.Append(" (" & CommandPacket.GetCommandLongName(HeaderByteArray(0)) & ")")
                     End If
@@ -1033,13 +1033,13 @@ Partial Public Class QuareNo
         Dim HTorque As Double
 
         'Work variables for acceleration table
+        Dim Accel As Double
         Dim AccelSI As Double
-        Dim SpeedInFeetPerSecond As Double
         Dim Force As Double
         Dim AccelTorque As Double
         Dim AccelMass As Double
         Dim Roll As Double
-        Dim ToDist As Integer
+        Dim ToDyn As Integer
 
         DriveSpeedLow = 15
         DriveSpeedHigh = 25
@@ -1254,13 +1254,13 @@ Partial Public Class QuareNo
         For AccelIdx As Integer = 0 To 200
 
             ' 201 entries, from 0.0 to 20.0 mph per second in steps of 0.1, 402 bytes in all.
-            AccelSI = AccelIdx * 0.1
+            Accel = AccelIdx * 0.1
 
             ' mph/s becomes km/h per second, then × 1000 / 3600 gives metres per second squared. 1
             ' mph/s is about 0.447 m/s².
-            SpeedInFeetPerSecond = UnitConversion.Speed.Convert(AccelSI, UnitConversion.Speed.SpeedUnits.SpeedUnitsMph, UnitConversion.Speed.SpeedUnits.SpeedUnitsKph) * 1000 / 3600
+            AccelSI = UnitConversion.Speed.Convert(Accel, UnitConversion.Speed.SpeedUnits.SpeedUnitsMph, UnitConversion.Speed.SpeedUnits.SpeedUnitsKph) * 1000 / 3600
 
-            Force = SpeedInFeetPerSecond * AccelMass
+            Force = AccelSI * AccelMass
 
             ' Newtons × 0.2248089 give pound-force, and multiplying by the roll radius in feet
             ' (diameter in inches / 2 / 12) gives lb-ft. For example, 500 kg at 1 mph/s is about
@@ -1274,11 +1274,11 @@ Partial Public Class QuareNo
                 AccelTorque = 0
             End If
 
-            ToDist = CInt(AccelTorque * 10)
+            ToDyn = CInt(AccelTorque * 10)
 
-            LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "AccelTable", String.Format("{0,3}, {1,5:0.0}, {2,6:0.00}, {3,7:0.0}, {4,6:0.0}, {5,6:0}", AccelIdx, AccelSI, SpeedInFeetPerSecond, Force, AccelTorque, ToDist))
+            LogFunctions.WriteLog(LogFunctions.LogLevels.Error, "AccelTable", String.Format("{0,3}, {1,5:0.0}, {2,6:0.00}, {3,7:0.0}, {4,6:0.0}, {5,6:0}", AccelIdx, Accel, AccelSI, Force, AccelTorque, ToDyn))
 
-            SpeedTableMemoryStream.Write(BitConverter.GetBytes(ToDist), 0, 2)
+            SpeedTableMemoryStream.Write(BitConverter.GetBytes(ToDyn), 0, 2)
         Next
 
         LocalAccelTable = SpeedTableMemoryStream.ToArray()
@@ -1405,8 +1405,8 @@ Partial Public Class QuareNo
 
     'Compute the toque to developed for a given acceleration
     Private Function ComputeAccelTorque(ByVal Accel As Double, ByVal MassKg As Double) As Double
-        Dim SpeedInFeetPerSecond As Double = UnitConversion.Speed.Convert(Accel, UnitConversion.Speed.SpeedUnits.SpeedUnitsMph, UnitConversion.Speed.SpeedUnits.SpeedUnitsKph) * 1000 / 3600
-        Dim Force As Double = SpeedInFeetPerSecond * MassKg
+        Dim AccelSI As Double = UnitConversion.Speed.Convert(Accel, UnitConversion.Speed.SpeedUnits.SpeedUnitsMph, UnitConversion.Speed.SpeedUnits.SpeedUnitsKph) * 1000 / 3600
+        Dim Force As Double = AccelSI * MassKg
         Return Force * 0.2248089 * 6 / Me.RollDiameter(UnitConversion.Length.LengthUnits.LengthUnitsInches)
     End Function
 
