@@ -54,8 +54,7 @@ Public Class ConfigXML : Inherits ConfigFile
                 ConfigFileInfo.Directory.Create()
             End If
 
-            If Not LoadXml() Then
-            End If
+            LoadXml()
         Catch ex As Exception
             LogCode.WriteConfigLog("ConfigXML-Initialize-ex:'" + ex.Message + "'")
             MsgBox(String.Format("Error in Config::Initialize({0})", ConfigFileInfo.FullName) & "-ex:'" + ex.Message + "'")
@@ -69,7 +68,6 @@ Public Class ConfigXML : Inherits ConfigFile
         If Dirty Then LoadXml()
 
         ' Anchor the node with the OWNER's config section.
-        Dim TempSection = Section
         ' Joins the two parts with exactly one slash. For example, Section "A/B" and Entry "/C"
         ' give "A/B/C".
         If Right(Section, 1) <> "/" Then Section = Section + "/"
@@ -155,7 +153,6 @@ Public Class ConfigXML : Inherits ConfigFile
         SyncLock Me
             Dim XmlEntryElement As XmlElement = Nothing
             Dim RetString As String = ""
-            Dim TempString As String = ""
             Try
                 XmlEntryElement = OpenConfig(Section, Entry, DefaultValue)
                 ' Errors are logged and the result is an empty string.
@@ -163,15 +160,14 @@ Public Class ConfigXML : Inherits ConfigFile
             Catch ex As System.Exception
                 LogFunctions.WriteLog(LogFunctions.LogLevels.Alert, "ConfigXML-ReadText", "Sec:'" + Section + "' Ent:'" + Entry + "' Dft:'" + DefaultValue + "'  ex:'" + ex.Message + "'")
             End Try
-            TempString = RetString
 
             If MyTraceString.Length > 0 Then
                 ' Case-insensitive substring match against either the section or the entry.
                 Dim bDebug As Boolean = (UCase(Section).Contains(UCase(MyTraceString)) Or UCase(Entry).Contains(UCase(MyTraceString)))
-                If bDebug Then LogCode.WriteConfigLog("ReadText-'" + MyTraceString + "' = '" + TempString + "'  ('" + Section + "' '" + Entry + "', " + " '" + ConfigFileInfo.FullName + "')")
+                If bDebug Then LogCode.WriteConfigLog("ReadText-'" + MyTraceString + "' = '" + RetString + "'  ('" + Section + "' '" + Entry + "', " + " '" + ConfigFileInfo.FullName + "')")
             End If
 
-            ReadText = TempString
+            ReadText = RetString
         End SyncLock
     End Function
     ''' <summary>
@@ -185,10 +181,9 @@ Public Class ConfigXML : Inherits ConfigFile
     End Function
     Public Overrides Function DeleteElement(Section As String, Entry As String) As String
         SyncLock Me
-            Dim RetString As String = ""
             ' Always returns an empty string.
-            Dim XmlEntryNode = OpenConfig(Section, Entry, "", True)
-            Return RetString
+            OpenConfig(Section, Entry, "", True)
+            Return ""
         End SyncLock
     End Function
 

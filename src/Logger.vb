@@ -114,7 +114,7 @@ Public Class Logger
 
                 ' The timestamp is right-aligned to at least 11 characters. Tags longer than
                 ' TagWidth are not cut.
-                FileObject.WriteLine(String.Format("{0,11}, {1}, {2}", MyDateTime.ToString(MyWriteLineDateTimeFormat), Tag.PadRight(MyTagWidth, Convert.ToChar(" ")), LogString))
+                FileObject.WriteLine(String.Format("{0,11}, {1}, {2}", MyDateTime.ToString(MyWriteLineDateTimeFormat), Tag.PadRight(MyTagWidth, " "c), LogString))
                 FileObject.Close()
             Catch e As Exception
                 MsgBox(e.Message)

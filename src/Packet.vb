@@ -145,7 +145,7 @@ Friend MustInherit Class Packet
     End Sub
 
     Public Shared Function UpdateChecksum(ByVal Checksum As Byte, ByVal Value As Byte) As Byte
-        Dim Temp As Integer = CInt(Checksum Xor Value)
+        Dim Temp As Integer = Checksum Xor Value
         Temp = Temp + 1
         ' The result is masked to a byte after each step, e.g. (&HFF Xor 0)+1 = &H100 becomes 0.
         ' Chaining this over command, size and data gives the byte GetBytes sends.

@@ -77,7 +77,7 @@ Module QUARENO_UTIL
         End If
         WriteLog(LogLevels.Alert, "Main", "Exiting ... Exit status:" & iExitStatus.ToString("0"))
         Console.WriteLine(MyProgramName & "-Exiting ...")
-        Environment.[Exit](iExitStatus)
+        Environment.Exit(iExitStatus)
         End
     End Sub
 
