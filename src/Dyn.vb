@@ -801,11 +801,11 @@ Public MustInherit Class Dyn
     Public Property ParasiticLossDateTime() As Date
 
         Get
-            Dim dValue_selectedDateTime As Date
+            Dim dValue As Date
             ' When no time is stored, this returns the current time. A curve that was never
             ' timestamped therefore reads as just generated.
-            dValue_selectedDateTime = MyConfig.ReadDateTime(CommonData.ConfigSection, String.Format("ParasiticData/{0}_DateTime", Me.GetType.Name), Date.Now)
-            Return (dValue_selectedDateTime)
+            dValue = MyConfig.ReadDateTime(CommonData.ConfigSection, String.Format("ParasiticData/{0}_DateTime", Me.GetType.Name), Date.Now)
+            Return (dValue)
         End Get
 
         Set(ByVal value As Date)
