@@ -406,7 +406,7 @@ Public Class QUARENO_Util_Form
 
     Private Sub UpdateInfo1Text(ByVal sText As String)
 
-        Dim iItemHeight As Integer
+        Dim iVisibleItems As Integer
         Dim bSetIndex As Boolean
 
         If sText.Length > 0 Then
@@ -419,10 +419,10 @@ Public Class QUARENO_Util_Form
 
         ' Number of visible rows; with Option Strict off the Double result is rounded to an
         ' Integer, e.g. 65 / 13 gives 5.
-        iItemHeight = lstMessages.ClientSize.Height / lstMessages.ItemHeight
+        iVisibleItems = lstMessages.ClientSize.Height / lstMessages.ItemHeight
 
         ' if items < items that will fit in list box
-        If lstMessages.Items.Count < iItemHeight Then
+        If lstMessages.Items.Count < iVisibleItems Then
             ' then set to show last item
             bSetIndex = True
 
@@ -433,7 +433,7 @@ Public Class QUARENO_Util_Form
         If bSetIndex = False Then
             ' if the list is scrolled to the bottom
             '   then keep the scroll bar at the bottom 
-            If lstMessages.TopIndex >= (lstMessages.Items.Count - iItemHeight) Then
+            If lstMessages.TopIndex >= (lstMessages.Items.Count - iVisibleItems) Then
                 bSetIndex = True
 
             End If
